@@ -54,8 +54,8 @@ Public Class MicroBiologyRequestTests
         Dim _Site As SiteClient = SiteClient.SignedIn()
         Dim Url As String = SiteClient.AddInpatient(SiteClient.NewId())
         Assert.Contains(SiteClient.Saved, _Site.Save(Url, "txtReqdate", "16/12/2026 09:15 PM", "hidReqDate", "16/12/2026 09:15 PM", "rbtnlReqType", "U",
-                                                     "chk0", "on", "txtremarks1", "first", "chk3", "on", "txtremarks4", "second",
-                                                     "chks12", "on", "txtremarksp103", "third", "txtClinicalNotes", "Fever", "txtAntibioused", "Amoxicillin"))
+                                                     "chk0", "on", "txtremarks1", "first", "chk3", "on", "txtremarks6", "second",
+                                                     "chks12", "on", "txtremarksp102", "third", "txtClinicalNotes", "Fever", "txtAntibioused", "Amoxicillin"))
         Dim _Page As String = _Site.GetPage(Url)
         For Each _Pattern As String In {"id=""chk0""[^>]*checked", "id=""chk3""[^>]*checked", "id=""chks12""[^>]*checked", ">first</textarea>", ">second</textarea>",
                                         ">third</textarea>", "value=""U"" checked", "id=""txtReqdate"" type=""text"" value=""16/12/2026 09:15 PM""", ">Fever</textarea>", ">Amoxicillin</textarea>"}
@@ -73,8 +73,8 @@ Public Class MicroBiologyRequestTests
         Threading.Thread.Sleep(1100)
         Assert.Contains(SiteClient.Saved, _Site.Save(Url, "chk1", "on", "chk2", "on", "txtremarks3", "changed"))
         Dim _After As DataTable = SiteClient.Query("SELECT pmn_code, pmn_slno, pmc_remarks, pmd_entdate FROM microrequest WHERE pmc_ptno = @p0 ORDER BY pmn_slno", PtNo)
-        Assert.Equal({2, 3}, _After.Rows.Cast(Of DataRow).Select(Function(r) CInt(r("pmn_slno"))))
-        Assert.Equal("changed", _After.Rows(1)("pmc_remarks"))
+        Assert.Equal({3, 4}, _After.Rows.Cast(Of DataRow).Select(Function(r) CInt(r("pmn_slno"))))
+        Assert.Equal("changed", _After.Rows(0)("pmc_remarks"))
         For Each _Row As DataRow In _After.Rows
             Assert.Equal(_Before("pmn_code"), _Row("pmn_code"))
             Assert.Equal(_Before("pmd_entdate"), _Row("pmd_entdate"))

@@ -66,13 +66,13 @@ CREATE TABLE IF NOT EXISTS microrequest (
 
 INSERT INTO microspecimen (slno, type, description, special) VALUES
     (1, 'Blood', 'Blood culture and sensitivity', false),
-    (2, 'Blood', 'Blood smear for malarial parasite', false),
+    (2, 'Urine', 'Urine culture and sensitivity', false),
     (3, 'Swab', 'Throat swab', false),
-    (4, 'Swab', 'Wound swab', false),
-    (5, 'Urine', 'Urine culture and sensitivity', false),
-    (6, 'Urine', 'Urine microscopy', false),
+    (4, 'Blood', 'Blood smear for malarial parasite', false),
+    (5, 'Urine', 'Urine microscopy', false),
+    (6, 'Swab', 'Wound swab', false),
     (101, 'Fluid', 'Cerebrospinal fluid', true),
-    (102, 'Fluid', 'Pleural fluid', true),
-    (103, 'Tissue', 'Tissue biopsy', true),
+    (102, 'Tissue', 'Tissue biopsy', true),
+    (103, 'Fluid', 'Pleural fluid', true),
     (104, 'Tissue', 'Bone marrow aspirate', true)
 ON CONFLICT (slno) DO NOTHING;
