@@ -65,15 +65,18 @@ Public Class MicroBiologyRequestTests
     End Sub
 
     <Fact>
-    Public Sub EditingSavedRequest_ReplacesSelectionUnderSameCodeAndEntryDate()
+    Public Sub EditingSavedRequest_ReplacesSelectionUnderSameCodeAndEntryDate_ReopenedOrNot()
         Dim _Site As SiteClient = SiteClient.SignedIn()
         Dim PtNo As String = SiteClient.NewId(), Url As String = SiteClient.AddInpatient(PtNo)
-        Assert.Contains(SiteClient.Saved, _Site.Save(Url, "hidReqDate", "16/12/2026 09:15 AM", "chk0", "on", "chk1", "on"))
+        Dim _Reply As String = _Site.Save(Url, "hidReqDate", "16/12/2026 09:15 AM", "chk0", "on", "chk1", "on")
+        Assert.Contains(SiteClient.Saved, _Reply)
         Dim _Before As DataRow = SiteClient.Query("SELECT pmn_code, pmd_entdate FROM microrequest WHERE pmc_ptno = @p0", PtNo).Rows(0)
         Threading.Thread.Sleep(1100)
-        Assert.Contains(SiteClient.Saved, _Site.Save(Url, "chk1", "on", "chk2", "on", "txtremarks3", "changed"))
+        ' saved again from the reply, without reopening the page; then reopened and saved
+        Assert.Contains(SiteClient.Saved, _Site.Post(Url, _Reply, "chk1", "on", "chk2", "on", "btSave", "Save"))
+        Assert.Contains(SiteClient.Saved, _Site.Save(Url, "chk2", "on", "txtremarks3", "changed", "chk3", "on"))
         Dim _After As DataTable = SiteClient.Query("SELECT pmn_code, pmn_slno, pmc_remarks, pmd_entdate FROM microrequest WHERE pmc_ptno = @p0 ORDER BY pmn_slno", PtNo)
-        Assert.Equal({3, 4}, _After.Rows.Cast(Of DataRow).Select(Function(r) CInt(r("pmn_slno"))))
+        Assert.Equal({3, 6}, _After.Rows.Cast(Of DataRow).Select(Function(r) CInt(r("pmn_slno"))))
         Assert.Equal("changed", _After.Rows(0)("pmc_remarks"))
         For Each _Row As DataRow In _After.Rows
             Assert.Equal(_Before("pmn_code"), _Row("pmn_code"))
