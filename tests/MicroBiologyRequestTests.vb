@@ -31,8 +31,10 @@ Public Class MicroBiologyRequestTests
         Dim _LastType As String = "", _Group As Integer = 0
         For Each _Row As DataRow In SiteClient.Query("SELECT type, description, slno, special FROM microspecimen ORDER BY special, type, slno").Rows
             Dim _Label As String = ""
-            If _Row("type") <> _LastType Then _Label = If(_Row("special"), _Row("type").ToUpper(), CStr(_Group + 1))
-            If _Row("type") <> _LastType AndAlso Not _Row("special") Then _Group += 1
+            If _Row("type") <> _LastType Then
+                If Not _Row("special") Then _Group += 1
+                _Label = If(_Row("special"), _Row("type").ToUpper(), CStr(_Group))
+            End If
             _LastType = _Row("type")
             _Expected.AppendLine(_Label & "|" & _Row("description") & "|" & _Row("slno"))
         Next
