@@ -588,7 +588,7 @@ Public Class NS_MicroBiologyRequest
                     tableRow.Controls.Add(tableCell4)
 
 
-                    If LastTypeSpecimens <> drSpecialSpecimens("type") And Not iRowsIndexs = 0 Then
+                    If LastTypeSpecimens <> drSpecialSpecimens("type") Then
                         tableSpecial.ID = "Tab1"
                         tableSpecial.Attributes.Add("style", "width:100%;")
                         tableSpecial.Attributes.Add("class", "TableData FS11")

@@ -26,23 +26,33 @@ Public Class MicroBiologyRequestTests
     End Sub
 
     <Fact>
-    Public Sub SpecimenLists_ShowTheMasterGroupedByType()
-        Dim _Expected As New StringBuilder, _Shown As New StringBuilder
-        Dim _LastType As String = "", _Group As Integer = 0
-        For Each _Row As DataRow In SiteClient.Query("SELECT type, description, slno, special FROM microspecimen ORDER BY special, type, slno").Rows
-            Dim _Label As String = ""
-            If _Row("type") <> _LastType Then
-                If Not _Row("special") Then _Group += 1
-                _Label = If(_Row("special"), _Row("type").ToUpper(), CStr(_Group))
-            End If
-            _LastType = _Row("type")
-            _Expected.AppendLine(_Label & "|" & _Row("description") & "|" & _Row("slno"))
-        Next
-        Dim _Page As String = SiteClient.SignedIn().GetPage(SiteClient.PageUrl)
-        For Each _Match As Match In Regex.Matches(_Page, "<tr><td[^>]*>([^<]*)</td><td[^>]*>([^<]*)</td><td><input[^>]*value=""(\d+)""")
-            _Shown.AppendLine(_Match.Groups(1).Value & "|" & _Match.Groups(2).Value & "|" & _Match.Groups(3).Value)
-        Next
-        Assert.Equal(_Expected.ToString(), _Shown.ToString())
+    Public Sub SpecimenLists_ShowTheMasterGroupedByType_AlsoWithOneSpecialType()
+        Dim _Special As DataTable = SiteClient.Query("SELECT slno, type FROM microspecimen WHERE special")
+        Try
+            For Each _OneSpecialType As Boolean In {False, True}
+                If _OneSpecialType Then SiteClient.Query("UPDATE microspecimen SET type = (SELECT min(type) FROM microspecimen WHERE special) WHERE special")
+                Dim _Expected As New StringBuilder, _Shown As New StringBuilder
+                Dim _LastType As String = "", _Group As Integer = 0
+                For Each _Row As DataRow In SiteClient.Query("SELECT type, description, slno, special FROM microspecimen ORDER BY special, type, slno").Rows
+                    Dim _Label As String = ""
+                    If _Row("type") <> _LastType Then
+                        If Not _Row("special") Then _Group += 1
+                        _Label = If(_Row("special"), _Row("type").ToUpper(), CStr(_Group))
+                    End If
+                    _LastType = _Row("type")
+                    _Expected.AppendLine(_Label & "|" & _Row("description") & "|" & _Row("slno"))
+                Next
+                Dim _Page As String = SiteClient.SignedIn().GetPage(SiteClient.PageUrl)
+                For Each _Match As Match In Regex.Matches(_Page, "<tr><td[^>]*>([^<]*)</td><td[^>]*>([^<]*)</td><td><input[^>]*value=""(\d+)""")
+                    _Shown.AppendLine(_Match.Groups(1).Value & "|" & _Match.Groups(2).Value & "|" & _Match.Groups(3).Value)
+                Next
+                Assert.Equal(_Expected.ToString(), _Shown.ToString())
+            Next
+        Finally
+            For Each _Row As DataRow In _Special.Rows
+                SiteClient.Query("UPDATE microspecimen SET type = @p0 WHERE slno = @p1", _Row("type"), _Row("slno"))
+            Next
+        End Try
     End Sub
 
     <Fact>
