@@ -538,6 +538,7 @@ Public Class NS_MicroBiologyRequest
                 tableHeaderRow.Controls.Add(tableHeaderCell1)
                 tableHeaderRow.Controls.Add(tableHeaderCell2)
                 tableHeaderRow.Controls.Add(tableHeaderCell4)
+                tableSpecial.Controls.Add(tableHeaderRow)
                 trSpecial = New HtmlTableRow
                 Dim iRowsIndex As Integer = 0
                 For Each drSpecialSpecimens As DataRow In _dtSpecialSpecimens.Rows
