@@ -489,6 +489,7 @@ Public Class NS_MicroBiologyRequest
 
         Catch ex As Exception
             _GenFunctions.AddToLogFile("Method : " & System.Reflection.MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message & " Exception Path : " & HttpContext.Current.Request.RawUrl, ex, "", "")
+            RunScript("ShowError('Warning','Failed to save request')")
         End Try
     End Sub
 
