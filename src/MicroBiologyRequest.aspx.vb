@@ -42,18 +42,6 @@ Public Class NS_MicroBiologyRequest
     Protected WithEvents updatepanelButtons As Global.System.Web.UI.UpdatePanel
     Protected WithEvents formMicroBioRequest As Global.System.Web.UI.HtmlControls.HtmlForm
 
-    Protected ReadOnly Property Profile() As Global.System.Web.Profile.DefaultProfile
-        Get
-            Return CType(Me.Context.Profile, Global.System.Web.Profile.DefaultProfile)
-        End Get
-    End Property
-
-    Protected ReadOnly Property ApplicationInstance() As Global.ASP.global_asax
-        Get
-            Return CType(Me.Context.ApplicationInstance, Global.ASP.global_asax)
-        End Get
-    End Property
-
     Protected Sub Page_Load(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.Load
 
         Dim _GenFunctions As GenFunction
