@@ -146,19 +146,14 @@ Public Class NS_MicroBiologyRequest
                     Select Case _DtPatientInfo.Rows(0).Item("PTC_SEX")
                         Case "M"
                             gender = "Male"
-                            Exit Select
                         Case "F"
                             gender = "Female"
-                            Exit Select
                         Case "T"
                             gender = "Transgender"
-                            Exit Select
                         Case "O"
                             gender = "Other"
-                            Exit Select
                         Case Else
                             gender = "Other"
-                            Exit Select
                     End Select
 
                     If _DtPatientInfo.Rows(0).Item("PTN_YEARAGE") > 0 Then
