@@ -289,7 +289,7 @@ Public Class NS_MicroBiologyRequest
                     Dim txtremarks As New HtmlTextArea
                     txtremarks.ID = "txtremarks" + drSpecimens("SLNO_SPECIMENS").ToString
                     txtremarks.Attributes.Add("class", "clstextarea")
-                    txtremarks.Attributes("maxlength") = CStr(2000)
+                    txtremarks.Attributes("maxlength") = "2000"
                     If _dtSaveMicrobiologySpecimens IsNot Nothing AndAlso _dtSaveMicrobiologySpecimens.Rows.Count > 0 AndAlso _dtSaveMicrobiologySpecimens.Select(CStr("PMN_SLNO=" & drSpecimens("SLNO_SPECIMENS"))).Count > 0 Then
                         Dim rowDtSpecimens() As DataRow = _dtSaveMicrobiologySpecimens.Select(CStr("PMN_SLNO=" & drSpecimens("SLNO_SPECIMENS")))
                         chkSpecimens.Checked = True
@@ -386,7 +386,7 @@ Public Class NS_MicroBiologyRequest
                 For i As Integer = 0 To cellCount - 1
                     Dim tdSpecial As New HtmlTableCell
                     Dim tabSpecialr As New HtmlTable
-                    tdSpecial = CType(lcRows.Controls(0).FindControl("TdSpecial" + CType(0, String)), HtmlTableCell)
+                    tdSpecial = CType(lcRows.Controls(0).FindControl("TdSpecial0"), HtmlTableCell)
                     tabSpecialr = CType(tdSpecial.Controls(0).FindControl("Tab1"), HtmlTable)
                     For k As Integer = 0 To tabSpecialr.Controls.Count - 1
                         Dim chkBoxLeft As New HtmlInputCheckBox
@@ -553,7 +553,7 @@ Public Class NS_MicroBiologyRequest
                     Dim txtremarks As New HtmlTextArea
                     txtremarks.ID = "txtremarksp" + drSpecialSpecimens("SLNO_SPECIAL").ToString
                     txtremarks.Attributes.Add("class", "clstextarea")
-                    txtremarks.Attributes("maxlength") = CStr(2000)
+                    txtremarks.Attributes("maxlength") = "2000"
                     If _dtSaveMicrobiologySpecimens IsNot Nothing AndAlso _dtSaveMicrobiologySpecimens.Rows.Count > 0 AndAlso _dtSaveMicrobiologySpecimens.Select(CStr("PMN_SLNO=" & drSpecialSpecimens("SLNO_SPECIAL"))).Count > 0 Then
                         Dim rowDtSpecimens() As DataRow = _dtSaveMicrobiologySpecimens.Select(CStr("PMN_SLNO=" & drSpecialSpecimens("SLNO_SPECIAL")))
                         chkSpecial.Checked = True
