@@ -225,11 +225,11 @@ Public Class NS_MicroBiologyRequest
             If _dtSpecimens IsNot Nothing AndAlso _dtSpecimens.Rows.Count > 0 Then
                 'Main Table
                 Dim tableMainRowMicro As New HtmlTableRow
-                Dim tableMainCellMinroLeft As New HtmlTableCell
-                Dim tableMainCellMinroRight As New HtmlTableCell
+                Dim tableMainCellMicroLeft As New HtmlTableCell
+                Dim tableMainCellMicroRight As New HtmlTableCell
                 tableMicroSpecimen.ID = "TableMain"
-                tableMainCellMinroLeft.Attributes.Add("style", "width:50%;vertical-align:top;")
-                tableMainCellMinroRight.Attributes.Add("style", "width:50%;vertical-align:top;")
+                tableMainCellMicroLeft.Attributes.Add("style", "width:50%;vertical-align:top;")
+                tableMainCellMicroRight.Attributes.Add("style", "width:50%;vertical-align:top;")
 
                 Dim _slno As Integer = 1
                 'Left table
@@ -313,8 +313,8 @@ Public Class NS_MicroBiologyRequest
                     tableBodyLeft.Controls.Add(tableRow)
                     j = j + 1
                 Next
-                tableMainCellMinroLeft.Controls.Add(tableBodyLeft)
-                tableMainRowMicro.Controls.Add(tableMainCellMinroLeft)
+                tableMainCellMicroLeft.Controls.Add(tableBodyLeft)
+                tableMainRowMicro.Controls.Add(tableMainCellMicroLeft)
 
                 tableMicroSpecimen.Controls.Add(tableMainRowMicro)
                 plcMicroSpecimen.Controls.Add(tableMicroSpecimen)
