@@ -121,12 +121,10 @@ Public Class NS_MicroBiologyRequest
         Dim _GenFunctions As New GenFunction
         Dim _PatientBLL As New PatientBLL
         Dim _InPatientBLL As New InPatientBLL
-        Dim _AgeCalcualtedDate As DateTime = New DateTime()
         Dim _Pt_No As String
         Dim _Ipno As String
         Dim _DoCode As String
         Dim bedno As String
-        Dim _pbill As Boolean = False
 
         Dim RoomType As String
         Dim _DtPatientInfo As New DataTable
@@ -335,7 +333,6 @@ Public Class NS_MicroBiologyRequest
         Dim _MicrobiologyBLL As New MicroBiologyBLL
         Dim _listMicrobiologyReq As New List(Of MicroBiologyDTO)
         Dim _GenFunctions As New GenFunction
-        Dim j As Integer = 0
         Try
             If (hidReqDate.Value = "") Then
                 RunScript("ShowError('Warning','Request date cannot be empty')")
@@ -362,13 +359,9 @@ Public Class NS_MicroBiologyRequest
                         _objMicrobiologydto.Remarks = txtremarksValue
                         _listMicrobiologyReq.Add(_objMicrobiologydto)
                     End If
-                    j = i
                 Next
             End If
-            j = j + 1
 
-            Dim tableTabMain As New HtmlTable
-            tableTabMain = CType(plcMicroSpecimen.FindControl("TableMain"), HtmlTable)
             If _listMicrobiologyReq.Count > 0 Or hdnsaved.Value = "Y" Then
             Else
                 RunScript("ShowError('Warning','Select any specimen')")
@@ -493,7 +486,6 @@ Public Class NS_MicroBiologyRequest
             trSpecial = New HtmlTableRow
             Dim tdSpeciallist As HtmlTableCell
             tdSpeciallist = New HtmlTableCell
-            _dtSpecialSpecimens.Clear()
             _dtSaveMicrobiologySpecimens = New DataTable
             _GenFunctions = New GenFunction
             If Request("IPNo") <> "" Then
@@ -504,10 +496,8 @@ Public Class NS_MicroBiologyRequest
             End If
             _dtSpecialSpecimens = _MicroBiologyBLL.GetMicroBiologySpecialSpecimens()
             If _dtSpecialSpecimens IsNot Nothing AndAlso _dtSpecialSpecimens.Rows.Count > 0 Then
-                Dim cellCount As Integer = 1
+                Dim cellCount As Integer = 0
                 Dim tableSpecial As New HtmlTable
-                cellCount = 0
-                Dim iRowsIndexs As Integer = 0
                 Dim tableHeaderRow As HtmlTableRow = New HtmlTableRow
                 tableHeaderRow.Attributes.Add("style", "background-color: rgb(224, 224, 224);height:20px !important;")
                 Dim tableHeaderCell3 As HtmlTableCell = New HtmlTableCell
@@ -584,7 +574,6 @@ Public Class NS_MicroBiologyRequest
 
                     LastTypeSpecimens = CStr(drSpecialSpecimens("type"))
                     tableSpecial.Controls.Add(tableRow)
-                    iRowsIndexs = iRowsIndexs + 1
                     iRowsIndex = iRowsIndex + 1
                 Next
                 tabSpecial.Controls.Add(trSpecial)
