@@ -1,4 +1,4 @@
-' Each job of the page, run against the page in its host, then the rules the jobs rest on
+' Each thing the page does, run against the page in its host, then the rules that these rest on
 Public Class MicroBiologyRequestTests
     Private Const Checked As String = "type=""checkbox""[^>]*checked=""checked"""
 
